@@ -12,16 +12,12 @@ Namespace Funcion
 
         ' Primer valor de la consulta, en una conexion propia
         Private Function Consultar(ByVal sql As String, Optional ByVal codigo As Long = 0, Optional ByVal codempresa As Long = 0) As Object
-            Dim cnn As New SqlConnection
+            Dim cnn As New SqlConnection, cmd As New SqlCommand(sql, cnn)
+            cmd.Parameters.AddWithValue("@CODIGO", codigo)
+            cmd.Parameters.AddWithValue("@CODEMPRESA", codempresa)
             ser.Abrir(cnn)
-            Try
-                Dim cmd As New SqlCommand(sql, cnn)
-                cmd.Parameters.AddWithValue("@CODIGO", codigo)
-                cmd.Parameters.AddWithValue("@CODEMPRESA", codempresa)
-                Return cmd.ExecuteScalar
-            Finally
-                ser.Cerrar(cnn)
-            End Try
+            Consultar = cmd.ExecuteScalar
+            ser.Cerrar(cnn)
         End Function
 
     End Class
