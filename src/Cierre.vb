@@ -32,6 +32,8 @@ Public Class Cierre
         cmd.Connection = cnn
         cmd.Transaction = myTrans
         Try
+            ' Una caja a la vez
+            cmd.CommandText = "SELECT MAX(CODIGO) FROM CIERRETICKET WITH (UPDLOCK, HOLDLOCK)" : cmd.ExecuteScalar()
             Nro_Zeta = funcion.Maximo("NROZETA", "CIERRETICKET") + 1
             sql = "SELECT ISNULL(MIN(V.NUMVENTA),0) AS MINIMO, ISNULL(MAX(V.NUMVENTA),0) AS MAXIMO, ISNULL(COUNT(V.NUMVENTA),0) AS CANTIDAD, ISNULL(SUM(V.TOTALIVA*V.COTIZACION1),0) AS TOTALIVA, ISNULL(SUM(V.TOTALGRAVADA*V.COTIZACION1),0) AS TOTALGRAVADA, ISNULL(SUM(V.TOTALDESCUENTO*V.COTIZACION1),0) AS TOTALDESCUENTO, ISNULL(SUM(V.TOTALEXENTA*V.COTIZACION1),0) AS TOTALEXENTA, ISNULL((ISNULL(SUM(V.TOTALGRAVADA*V.COTIZACION1),0) + ISNULL(SUM(V.TOTALIVA*V.COTIZACION1),0) + ISNULL(SUM(V.TOTALEXENTA*V.COTIZACION1),0) - ISNULL(SUM(V.TOTALDESCUENTO*V.COTIZACION1),0)),0) AS TOTALGENERAL FROM VENTAS V, CAJAINGRESOS CI, CAJAFACTURASCOBRADAS CF WHERE V.CODEMPRESA = " & codempresa & " AND V.CODVENTA = CF.CODVENTA AND CF.CODINGRESO = CI.CODINGRESO AND V.ESTADO = 0 AND V.CODCOMPROBANTE = " & codcomprobante & " " & condicion & " "
             cmd.CommandText = sql
@@ -45,17 +47,18 @@ Public Class Cierre
                 nro_ticket = dr.Item("MAXIMO").trim
                 Dim ultimoticket As Long = dr.Item("CANTIDAD")
                 Dim CANTIDAD As String = dr.Item("CANTIDAD")
+                Dim miles As String = Globalization.NumberFormatInfo.CurrentInfo.NumberGroupSeparator
                 Dim GRAVADAS As String = dr.Item("TOTALGRAVADA")
-                GRAVADAS = GRAVADAS.Replace(".", "")
+                GRAVADAS = GRAVADAS.Replace(miles, "")
                 GRAVADAS = GRAVADAS.Replace(",", ".")
                 Dim EXENTAS As String = dr.Item("TOTALEXENTA")
-                EXENTAS = EXENTAS.Replace(".", "")
+                EXENTAS = EXENTAS.Replace(miles, "")
                 EXENTAS = EXENTAS.Replace(",", ".")
                 Dim IVA As String = dr.Item("TOTALIVA")
-                IVA = IVA.Replace(".", "")
+                IVA = IVA.Replace(miles, "")
                 IVA = IVA.Replace(",", ".")
                 Dim TOTALGENERAL As String = dr.Item("TOTALGENERAL")
-                TOTALGENERAL = TOTALGENERAL.Replace(".", "")
+                TOTALGENERAL = TOTALGENERAL.Replace(miles, "")
                 TOTALGENERAL = TOTALGENERAL.Replace(",", ".")
                 Dim PRIMERNUMERO As String = dr.Item("MINIMO")
                 Dim ULTIMONUMERO As String = dr.Item("MAXIMO")

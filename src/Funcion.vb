@@ -10,7 +10,6 @@ Namespace Funcion
             Return Consultar("SELECT " & campo & " FROM " & tabla & " WHERE " & campoCodigo & " = @CODIGO AND CODEMPRESA = @CODEMPRESA", codigo, codempresa)
         End Function
 
-        ' Primer valor de la consulta, en una conexion propia
         Private Function Consultar(ByVal sql As String, Optional ByVal codigo As Long = 0, Optional ByVal codempresa As Long = 0) As Object
             Dim cnn As New SqlConnection, cmd As New SqlCommand(sql, cnn)
             cmd.Parameters.AddWithValue("@CODIGO", codigo)

@@ -79,14 +79,14 @@ Module Servidor
         End Try
     End Sub
 
-    ' T-SQL a MariaDB: DECLARE, ';' entre sentencias, IF ... BEGIN ... END e ISNULL
+    ' T-SQL a MariaDB: DECLARE, ';' entre sentencias, IF ... BEGIN ... END, ISNULL y UPDLOCK
     Private Function Traducir(ByVal sql As String) As String
         sql = Regex.Replace(sql.Trim, "DECLARE\s+(@\w+)\s+\w+(\(\d+\))?", "SET $1 = NULL")
-        sql = Regex.Replace(sql, "\s(?=SET @|IF @|END\b|INSERT\b|UPDATE\b|DELETE\b|SELECT @)", ";")
-        Return Regex.Replace(sql.Replace("ISNULL(", "IFNULL("), "BEGIN\s*;|\bEND\b", Function(m) If(m.Value = "END", "END IF", "THEN "))
+        sql = Regex.Replace(sql, "\s(?=SET @|IF @|END\b|INSERT\b|UPDATE\b|SELECT @)", ";")
+        Return Regex.Replace(sql.Replace("ISNULL(", "IFNULL(").Replace("WITH (UPDLOCK, HOLDLOCK)", "FOR UPDATE"), "BEGIN\s*;|\bEND\b", Function(m) If(m.Value = "END", "END IF", "THEN "))
     End Function
 
-    ' Resultados: texto como NVARCHAR, enteros como INTN 8, decimales como FLTN 8
+    ' Resultados: texto NVARCHAR, enteros INTN 8, decimales FLTN 8
     Private Sub Ejecutar(ByVal c As MySqlCommand, ByVal w As BinaryWriter)
         Using lector = c.ExecuteReader()
             Do
@@ -95,7 +95,7 @@ Module Servidor
                     w.Write(CByte(&H81)) : w.Write(CShort(k))
                     For i = 0 To k - 1
                         Dim t = lector.GetFieldType(i), nombre = lector.GetName(i)
-                        tipos(i) = If(t Is GetType(String), 0, If(t Is GetType(Decimal) Or t Is GetType(Double), 2, 1))
+                        tipos(i) = If(t Is GetType(String), 0, If(t Is GetType(Decimal), 2, 1))
                         w.Write(0) : w.Write(1S)
                         w.Write(Choose(tipos(i) + 1, New Byte() {&HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34}, New Byte() {&H26, 8}, New Byte() {&H6D, 8}))
                         w.Write(CByte(nombre.Length)) : w.Write(nombre.ToCharArray)
