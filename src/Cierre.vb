@@ -13,9 +13,7 @@ Public Class Cierre
     Private myTrans As SqlTransaction
     Private auditoria As New SentAuditoria.Auditoria
     Private cmd As New SqlCommand
-    Private ds As DataSet
     Private dr As SqlDataReader
-    Private da As SqlDataAdapter
     Private cnn As New SqlConnection
     Private mensaje As Long
     Private Nro_Zeta As Long
@@ -45,7 +43,6 @@ Public Class Cierre
             Else
                 dr.Read()
                 nro_ticket = dr.Item("MAXIMO").trim
-                Dim ultimoticket As Long = dr.Item("CANTIDAD")
                 Dim CANTIDAD As String = dr.Item("CANTIDAD")
                 Dim miles As String = Globalization.NumberFormatInfo.CurrentInfo.NumberGroupSeparator
                 Dim GRAVADAS As String = dr.Item("TOTALGRAVADA")
@@ -69,7 +66,6 @@ Public Class Cierre
                     Exit Try
                 Else
                     nro_ticket = Ultimo
-                    sql = ""
                     sql = "DECLARE @CODIGO NUMERIC(18) " & _
                         "SET @CODIGO = (SELECT ISNULL(MAX(CODIGO),0) + 1 FROM CIERRETICKET) " & _
                         "INSERT INTO CIERRETICKET(CODIGO,FECHAPROCESO,HORA, " & _
@@ -108,7 +104,6 @@ Public Class Cierre
                         dr.Close()
                         cmd.Parameters.Clear()
 
-                        sql = ""
                         sql = " DECLARE @CODCIERRE NUMERIC(18) " & _
                             " DECLARE @CONTADOR NUMERIC(18) " & _
                             " SET @CODCIERRE = " & codigo & " " & _
